@@ -1019,7 +1019,7 @@ recover:
             lenst = tmpdata0(c) & tmpdata0(c + 1)
             ReDim tmpdata1(lenst - 1)
             For b = 0 To lenst - 1
-                leny = c + b + 1
+                leny = c + b + 2
                 tmpdata1(b) = tmpdata0(leny)
             Next
             Me.ICCEF1080.Tac(a) = HexByte.BytesToHex(tmpdata1)

@@ -1003,14 +1003,14 @@ Public Class frmMain
         If PublicWork.pflgProc <> "Y" Then
             PublicWork.pflgProc = "Y"
             If PublicWork.pflgPlugOut = "N" Then
-                If ConnectGetStatus(sCardReaderName) = "1" Then
+                If ConnectGetStatus(sCardReaderName) = "N" Then
                     PublicWork.pflgPlugOut = "Y"
                 Else
                     PublicWork.pflgPlugOut = "N"
                 End If
             End If
             If PublicWork.pflgPlugOut = "Y" Then
-                If ConnectGetStatus(sCardReaderName) = "1" Then
+                If ConnectGetStatus(sCardReaderName) = "N" Then
                     PublicWork.pflgReInsert = "N"
                 Else
                     PublicWork.pflgReInsert = "Y"

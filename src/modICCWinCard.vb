@@ -872,7 +872,7 @@ Module modICCWinCard
     ''' Passing Nothing for mszGroups lists all readers. Reader names come back in one string
     ''' separated by null characters, and pcchReaders gives the length in characters.
     ''' </summary>
-    Public Declare Function SCardListReaders Lib "winscard.dll" Alias "SCardListReadersA" (ByVal hContext As IntPtr, ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As IntPtr) As Integer
+    Public Declare Function SCardListReaders Lib "winscard.dll" Alias "SCardListReadersA" (ByVal hContext As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As IntPtr) As Integer
 
     Public Declare Function SCardLocateCards Lib "winscard.dll" Alias "SCardLocateCardsA" (ByVal hContext As Long, ByVal mszCards As String, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
 
@@ -892,7 +892,7 @@ Module modICCWinCard
 
     Public Declare Function SCardState Lib "winscard.dll" Alias "SCardState" (ByVal hCard As Long, ByRef pdwState As Long, ByRef pdwProtocol As Long, ByRef pbAtr As ByteArray, ByRef pcbAtrLen As Long) As Long
 
-    Public Declare Function SCardStatus Lib "winscard.dll" Alias "SCardStatusA" (ByVal hCard As Integer, ByVal szReaderName As String, ByRef pcchReaderLen As IntPtr, ByRef pdwState As IntPtr, ByRef pdwProtocol As IntPtr, ByVal pbAtr As ByteArray, ByRef pcbAtrLen As IntPtr) As Integer
+    Public Declare Function SCardStatus Lib "winscard.dll" Alias "SCardStatusA" (ByVal hCard As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szReaderName As String, ByRef pcchReaderLen As IntPtr, ByRef pdwState As IntPtr, ByRef pdwProtocol As IntPtr, ByVal pbAtr As ByteArray, ByRef pcbAtrLen As IntPtr) As Integer
 
     ''' <summary>
     ''' pcbRecvLength is the receive buffer size on entry and the received byte count on exit.
