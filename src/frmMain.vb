@@ -29,10 +29,14 @@ Public Class frmMain
     Dim mSessionID As String = ""
     Dim flgRestart As String = ""
     Dim bolClose As Boolean = False
+    Dim bolLoaded As Boolean = False
     Dim logfile As String
     Dim flgFinish As String = "N"
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ' Mono raises Load again each time ShowInTaskbar makes it recreate the window.
+        If bolLoaded Then Exit Sub
+        bolLoaded = True
         Me.Text = mProd.strUnitName & mProd.strProdName & "　V" & Application.ProductVersion
         Me.niMain.Text = mProd.strUnitName & mProd.strProdName
         mProd.mProgPath = Application.StartupPath & "\"
@@ -116,6 +120,7 @@ Public Class frmMain
             End If
             HttpThread2 = New Thread(AddressOf Http_thread2)
             HttpThread2.Start()
+            HttpThread2.Join()
         Catch ex As Exception
             mProd.writeLog(logfile, ex.ToString)
         End Try
