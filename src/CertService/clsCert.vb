@@ -202,8 +202,8 @@ Public Class clsCert
     '--- Declarations ---------------------
     Private Declare Function CryptAcquireContextA Lib "Advapi32.dll" _
     (ByRef hProv As IntPtr, _
-    <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszContainer As String, _
-    <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszProvider As String, _
+    <MarshalAs(UnmanagedType.LPStr)> ByVal pszContainer As String, _
+    <MarshalAs(UnmanagedType.LPStr)> ByVal pszProvider As String, _
     ByVal dwProvType As Integer, _
     ByVal dwFlags As Integer) As Boolean
 
@@ -411,7 +411,7 @@ Public Class clsCert
             myStore = New X509Store(iStoreName, StoreLocation.CurrentUser)
             myStore.Open(OpenFlags.ReadWrite)
             Dim oCertElement As X509Certificate2
-            Dim myX509Enumerator As X509Certificate2Enumerator = myStore.Certificates.GetEnumerator
+            Dim myX509Enumerator As X509Certificate2Enumerator = New X509Certificate2Collection(myStore.Certificates).GetEnumerator
             While myX509Enumerator.MoveNext()
                 oCertElement = myX509Enumerator.Current
                 myStore.Remove(oCertElement)
@@ -1308,7 +1308,7 @@ L0:     Return ""
 
     Private Function VarPtr(ByVal e As Object) As IntPtr
         Dim gch As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
-        Dim pobj As Integer = gch.AddrOfPinnedObject().ToInt32()
+        Dim pobj As IntPtr = gch.AddrOfPinnedObject()
         gch.Free()
         Return CType(pobj, IntPtr)
     End Function
