@@ -97,6 +97,8 @@ Public Class frmMain
 
     Private Sub tsmiClose_Click(sender As Object, e As EventArgs) Handles tsmiClose.Click
         bolClose = True
+        ServiceStop()
+        niMain.Visible = False
         Me.Close()
     End Sub
     Private Sub StartProc()

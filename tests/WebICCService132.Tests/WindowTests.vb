@@ -59,9 +59,12 @@ Public Class WindowTests
 
     <Fact>
     Public Sub CloseComponentEndsTheProgram()
+        Dim listening = CType(GetType(frmMain).GetField("HttpThread1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mForm), Thread)
         OnUI(Function() RunClick(mForm.tsmiClose))
         Assert.True(mUI.Join(10000))
         Assert.True(mForm.IsDisposed)
+        Assert.True(listening.Join(5000))
+        Assert.False(mForm.niMain.Visible)
     End Sub
 
     Private Function RunClick(item As Object) As Boolean
