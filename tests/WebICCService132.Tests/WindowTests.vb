@@ -59,13 +59,17 @@ Public Class WindowTests
 
     <Fact>
     Public Sub CloseComponentEndsTheProgram()
-        Dim listening = CType(GetType(frmMain).GetField("HttpThread1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mForm), Thread)
+        Dim listening = Field(Of Thread)("HttpThread1")
         OnUI(Function() RunClick(mForm.tsmiClose))
         Assert.True(mUI.Join(10000))
         Assert.True(mForm.IsDisposed)
         Assert.True(listening.Join(5000))
         Assert.False(mForm.niMain.Visible)
     End Sub
+
+    Private Function Field(Of T)(name As String) As T
+        Return CType(GetType(frmMain).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mForm), T)
+    End Function
 
     Private Function RunClick(item As Object) As Boolean
         item.PerformClick()
@@ -82,7 +86,7 @@ Public Class WindowTests
         If Not mForm.IsDisposed Then OnUI(Function() RunClick(mForm.tsmiClose))
         mUI.Join(10000)
         For Each name In {"listener1", "listener2"}
-            CType(GetType(frmMain).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mForm), HttpListener).Close()
+            Field(Of HttpListener)(name).Close()
         Next
     End Sub
 End Class
