@@ -179,7 +179,7 @@ Public Class frmMain
             listener1.Start()
             listener1.BeginGetContext(AddressOf Listener1Callback, listener1).AsyncWaitHandle.WaitOne()
         Catch ex As Exception
-
+            mProd.writeLog(logfile, ex.ToString)
         End Try
     End Sub
     Public Sub Listener1Callback(result As IAsyncResult)
@@ -217,14 +217,16 @@ Public Class frmMain
                     mCommandString = "Test"
                 End Try
             End If
-            Call SetResponseMsg()
+            Dim bolAllow As Boolean = request.Headers("Origin") Is Nothing OrElse request.Headers("Origin") = mProd.GetAllowOrigin
+            If bolAllow Then Call SetResponseMsg() Else mResponseJson = ""
             Dim responseString As String = mResponseJson
 
             Dim response As HttpListenerResponse = context.Response
+            If Not bolAllow Then response.StatusCode = 403
             response.AddHeader("Access-Control-Allow-Headers", "Content-Type, Accept, X-Requested-With")
             response.AddHeader("Access-Control-Allow-Methods", "GET, POST")
             response.AddHeader("Access-Control-Max-Age", "60000")
-            response.AppendHeader("Access-Control-Allow-Origin", "*")
+            response.AppendHeader("Access-Control-Allow-Origin", mProd.GetAllowOrigin)
 
             Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(responseString)
             response.ContentLength64 = buffer.Length
@@ -234,7 +236,7 @@ Public Class frmMain
             output.Close()
             listener1.BeginGetContext(AddressOf Listener1Callback, listener1)
         Catch ex As Exception
-
+            listener1.BeginGetContext(AddressOf Listener1Callback, listener1)
         End Try
     End Sub
 
@@ -299,14 +301,16 @@ Public Class frmMain
                     mProd.writeLog(logfile, ex.ToString)
                 End Try
             End If
-            Call SetResponseMsg()
+            Dim bolAllow As Boolean = request.Headers("Origin") Is Nothing OrElse request.Headers("Origin") = mProd.GetAllowOrigin
+            If bolAllow Then Call SetResponseMsg() Else mResponseJson = ""
             Dim responseString As String = mResponseJson
 
             Dim response As HttpListenerResponse = context.Response
+            If Not bolAllow Then response.StatusCode = 403
             response.AddHeader("Access-Control-Allow-Headers", "Content-Type, Accept, X-Requested-With")
             response.AddHeader("Access-Control-Allow-Methods", "GET, POST")
             response.AddHeader("Access-Control-Max-Age", "60000")
-            response.AppendHeader("Access-Control-Allow-Origin", "*")
+            response.AppendHeader("Access-Control-Allow-Origin", mProd.GetAllowOrigin)
             response.KeepAlive = True
             Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(responseString)
             response.ContentLength64 = buffer.Length
@@ -327,50 +331,53 @@ Public Class frmMain
         Dim sFieldValue = ""
 
         mErrorCode = ""
-
-        Select Case mCommand
-            Case "EchoTest"
-                EchoTest()
-            Case "ICC03010", "GetCardReaderCnt"
-                GetCardReaderCnt()
-            Case "ICC03020", "ConnectCardByName"
-                ConnectCardByName()
-            Case "ICC03030", "ConnectCard"
-                ConnectCard()
-            Case "ICC03040", "ReadCardInfo"
-                ReadCardInfo()
-            Case "ICC03050", "DisConnectCard"
-                DisConnectCard()
-            Case "ICC03060", "ReleaseContext"
-                ReleaseContext()
-            Case "ICC03070", "VerifyPIN"
-                VerifyPIN()
-            Case "ICC03080", "VerifyPIN2"
-                VerifyPIN2()
-            Case "ICC03090", "ChangePIN"
-                ChangePIN()
-            Case "ICC03110", "GenerateRN"
-                GenerateRN()
-            Case "ICC03120", "GenerateTAC"
-                GenerateTAC()
-            Case "ICC03130", "ConnectGetStatus"
-                ConnectGetStatus()
-            Case "ICC03140", "PlugOutAndReInsert"
-                PlugOutAndReInsert()
-            Case "ICC03150", "CheckLoginPBActNo"
-                CheckLoginPBActNo()
-            Case "ParseEF1080"
-                ParseEF1080()
-            Case Else
-                mErrorCode = "Command Error"
-
-        End Select
+        mResponseMsg = ""
 
         If sSessionID <> "" Then
             If sSessionID <> mSessionID Then
                 mErrorCode = "請檢查是否其他人使用中(SessionID不同)"
             End If
         End If
+        If mErrorCode = "" Then
+            Select Case mCommand
+                Case "EchoTest"
+                    EchoTest()
+                Case "ICC03010", "GetCardReaderCnt"
+                    GetCardReaderCnt()
+                Case "ICC03020", "ConnectCardByName"
+                    ConnectCardByName()
+                Case "ICC03030", "ConnectCard"
+                    ConnectCard()
+                Case "ICC03040", "ReadCardInfo"
+                    ReadCardInfo()
+                Case "ICC03050", "DisConnectCard"
+                    DisConnectCard()
+                Case "ICC03060", "ReleaseContext"
+                    ReleaseContext()
+                Case "ICC03070", "VerifyPIN"
+                    VerifyPIN()
+                Case "ICC03080", "VerifyPIN2"
+                    VerifyPIN2()
+                Case "ICC03090", "ChangePIN"
+                    ChangePIN()
+                Case "ICC03110", "GenerateRN"
+                    GenerateRN()
+                Case "ICC03120", "GenerateTAC"
+                    GenerateTAC()
+                Case "ICC03130", "ConnectGetStatus"
+                    ConnectGetStatus()
+                Case "ICC03140", "PlugOutAndReInsert"
+                    PlugOutAndReInsert()
+                Case "ICC03150", "CheckLoginPBActNo"
+                    CheckLoginPBActNo()
+                Case "ParseEF1080"
+                    ParseEF1080()
+                Case Else
+                    mErrorCode = "Command Error"
+
+            End Select
+        End If
+
         If Trim(mErrorCode) = "" Then
             sFieldName = "result"
             sFieldValue = "TRUE"

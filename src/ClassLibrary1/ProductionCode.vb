@@ -14,6 +14,7 @@ Namespace Global.ClassLibrary1
         Private mBankCD As String = "WEBATM"
         Private mHttpPort As String = "18080"
         Private mCertBindingPort As String = "18443"
+        Private mAllowOrigin As String = "https://webatm.bank.example"
 
         Public Function GetBankCD() As String
             Return mBankCD
@@ -29,6 +30,13 @@ Namespace Global.ClassLibrary1
 
         Public Function GetCertBindingPort() As String
             Return mCertBindingPort
+        End Function
+
+        ''' <summary>
+        ''' The origin of the bank's web page: the only page whose requests the listeners carry out.
+        ''' </summary>
+        Public Function GetAllowOrigin() As String
+            Return mAllowOrigin
         End Function
 
         ''' <summary>

@@ -164,6 +164,9 @@ Public Class CardTests
         Dim answer = mHost.Send("ParseEF1080", "", "other")
         Assert.Equal("ERROR", answer("result").ToString())
         Assert.Equal("請檢查是否其他人使用中(SessionID不同)", answer("ErrorCode").ToString())
+        Assert.Equal("", answer("ResponseMsg").ToString())
+        mHost.Send("GenerateTAC", Tac("02621"), "other")
+        Assert.Equal("1", ProgramHost.Msg(Ok("ParseEF1080", "", session))("Count").ToString())
     End Sub
 
     <Fact>
