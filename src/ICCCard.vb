@@ -146,7 +146,7 @@ recover:
             ErrorCode = SCardConnect(context_handle,
                                     current_reader_name, 1,
                                     SCARD_PROTOCOL_T0 Or SCARD_PROTOCOL_T1, card_handle,
-                                    SCARD_PROTOCOL_T0 Or SCARD_PROTOCOL_T1)
+                                    currently_active_protocol)
             If ErrorCode <> SCARD_S_SUCCESS Then
                 If strCheck = "Y" Then
                 End If
@@ -175,6 +175,7 @@ recover:
         'end of EstablishCardReader()
         current_reader_name = iCardReaderName
         If reader_is_connected And context_handle <> 0 Then
+            DisconnectCard()
             card_handle = 0
             currently_active_protocol = -1
             ' Share mode 3 is SCARD_SHARE_DIRECT with no protocol. It opens the reader even with
@@ -527,8 +528,8 @@ recover:
         SW1 = 0
         SW2 = 0
         Dim pioSendPci As SCARD_IO_REQUEST
-        ' The send header always says T=1, whatever protocol the connection uses.
-        pioSendPci.dwProtocol = SCARD_PROTOCOL_T1
+        ' The send header names the protocol that the connection uses.
+        pioSendPci.dwProtocol = currently_active_protocol
         pioSendPci.dbPciLength = Len(pioSendPci)
         Dim pioRecvPci As SCARD_IO_REQUEST
         pioRecvPci.dwProtocol = pioSendPci.dwProtocol
@@ -701,7 +702,7 @@ recover:
             psSW12 = Mid(psSW1, 1, 2) & Mid(psSW2, 1, 2)
             VerifyPIN2 = "VerifyPin2 Error"
             oErrorCode = "VerifyPIN2-VerifyPin Error"
-            If Me.oSW12 = "10232" Then
+            If Me.oSW12 = "6620" Then
                 VerifyPIN2 = "Card Locked"
                 oErrorCode = "Card Locked"
             End If
@@ -1016,7 +1017,7 @@ recover:
             Next
             Me.ICCEF1080.TrxInfo(a) = Encoding.Default.GetString(tmpdata1)
             c = c + lenst + 1
-            lenst = tmpdata0(c) & tmpdata0(c + 1)
+            lenst = tmpdata0(c) * 256 + tmpdata0(c + 1)
             ReDim tmpdata1(lenst - 1)
             For b = 0 To lenst - 1
                 leny = c + b + 2
@@ -1062,7 +1063,7 @@ recover:
         ' The amount goes in as cents: "123.45" gives 12345, padded to "00000000012345". A
         ' non-numeric amount gives fourteen zeros.
         If IsNumeric(Me.itacTrxAmt) Then
-            ip00 = Me.itacTrxAmt * 100
+            ip00 = Math.Round(Me.itacTrxAmt * 100)
         Else
             ip00 = 0
         End If

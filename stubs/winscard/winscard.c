@@ -6,8 +6,9 @@
  * Readers: WINSCARD_READERS lists card files separated by ':'. Each file is one reader, named by
  * the file's base name without ".card". The card is in the reader while its file exists.
  * Card file: KEY=VALUE lines and '#' comments (see sample.card). AID=<hex>, KEY=<32 hex: 2-key
- * 3DES key for the TAC>, TRIES=<PIN tries left>, and EFxxxx=<hex> lines, each the next record
- * (from 1) of EF xxxx; an empty value only declares the EF. Card writes go back into the file.
+ * 3DES key for the TAC>, TRIES=<PIN tries left>, PROTOCOL=T0 for a card that negotiates T=0 (else
+ * T=1), and EFxxxx=<hex> lines, each the next record (from 1) of EF xxxx; an empty value only
+ * declares the EF. Card writes go back into the file.
  *
  * Signatures follow the Declares as 64-bit Mono marshals them: VB Integer = int32_t,
  * VB Long = int64_t, IntPtr = intptr_t, ByRef = pointer.
@@ -28,10 +29,12 @@
 #define SCARD_E_INSUFFICIENT_BUFFER  ((int32_t)0x80100008)
 #define SCARD_E_UNKNOWN_READER       ((int32_t)0x80100009)
 #define SCARD_E_NO_SMARTCARD         ((int32_t)0x8010000C)
+#define SCARD_E_PROTO_MISMATCH       ((int32_t)0x8010000F)
 #define SCARD_E_NO_READERS_AVAILABLE ((int32_t)0x8010002E)
 #define SCARD_W_REMOVED_CARD         ((int32_t)0x80100069)
 
 #define SHARE_DIRECT 3
+#define PROTOCOL_T0  1
 #define PROTOCOL_T1  2
 #define ATR_LEN      11   /* length reported by SCardStatus; the ATR itself is never asked for */
 #define MAXR 16           /* readers remembered (by card file path) */
@@ -365,6 +368,15 @@ static int run(struct reader *r, card *c, const uint8_t *a, int n, uint8_t *out,
     return len;
 }
 
+/* The protocol the card in this file negotiates. */
+static int card_protocol(const char *path)
+{
+    card c;
+    int t0 = card_load(path, &c) == 0 && strcasecmp(value(&c, "PROTOCOL"), "T0") == 0;
+    card_free(&c);
+    return t0 ? PROTOCOL_T0 : PROTOCOL_T1;
+}
+
 /* ---- exported functions ---- */
 
 int32_t SCardEstablishContext(uint32_t dwScope, intptr_t pvReserved1, intptr_t pvReserved2,
@@ -456,7 +468,7 @@ int32_t SCardConnectA(int32_t hContext, const char *szReader, intptr_t dwShareMo
         h->ctx = hContext;
         h->r = r;
         h->gen = rd[r].gen;
-        h->proto = dwShareMode == SHARE_DIRECT ? 0 : PROTOCOL_T1;
+        h->proto = dwShareMode == SHARE_DIRECT ? 0 : card_protocol(rd[r].path);
         reset(&rd[r]);                                /* a new connect starts afresh */
         *phCard = h->id;
         *pdwActiveProtocol = h->proto;
@@ -511,8 +523,9 @@ int32_t SCardTransmit(intptr_t hCard, SCARD_IO_REQUEST *pioSendPci, const uint8_
     struct handle *h = handle_of((int32_t)hCard);
     if (h) {
         struct reader *r = &rd[h->r];
-        rc = SCARD_W_REMOVED_CARD;
-        if (present(h->r) && h->gen == r->gen && card_load(r->path, &c) == 0) {
+        /* a send header naming another protocol than the connection's is refused */
+        rc = pioSendPci->dwProtocol != h->proto ? SCARD_E_PROTO_MISMATCH : SCARD_W_REMOVED_CARD;
+        if (rc == SCARD_W_REMOVED_CARD && present(h->r) && h->gen == r->gen && card_load(r->path, &c) == 0) {
             len = run(r, &c, pbSendBuffer, cbSendLength, out, &dirty);
             if (dirty)
                 card_save(r->path, &c);

@@ -61,6 +61,12 @@ Public Class CardTests
     End Sub
 
     <Fact>
+    Public Sub ConnectCardByNameWorksACardThatNegotiatesT0()
+        File.AppendAllText(mHost.CardFile("Reader B"), "PROTOCOL=T0" & vbLf)
+        Assert.Equal("0040000", ProgramHost.Msg(Ok("ConnectCardByName", "Reader B"))("IssueBank").ToString())
+    End Sub
+
+    <Fact>
     Public Sub ConnectCardNeedsACardInTheReader()
         Assert.Equal("Y", ProgramHost.Msg(Ok("ConnectCard", "Reader A"))("CardConnectFlag").ToString())
         Pull("Reader A")
