@@ -840,9 +840,9 @@ Module modICCWinCard
 
     ''' <summary>
     ''' dwAttrId takes an SCARD_ATTR_* tag. pcbAttrLen is the buffer size on entry and the returned
-    ''' byte count on exit. The ByteArray and length are the shape that show_byte_array_as takes.
+    ''' byte count on exit. The bytes and length then go to show_byte_array_as in a ByteArray.
     ''' </summary>
-    Public Declare Function SCardGetAttrib Lib "winscard.dll" Alias "SCardGetAttrib" (ByVal hCard As Long, ByVal dwAttrId As Long, ByRef pbAttr As ByteArray, ByRef pcbAttrLen As Long) As Long
+    Public Declare Function SCardGetAttrib Lib "winscard.dll" Alias "SCardGetAttrib" (ByVal hCard As IntPtr, ByVal dwAttrId As Integer, ByVal pbAttr() As Byte, ByRef pcbAttrLen As Integer) As Integer
 
     Public Declare Function SCardGetCardTypeProviderName Lib "winscard.dll" Alias "SCardGetCardTypeProviderNameA" (ByVal hContext As Long, ByVal szCardName As String, ByVal dwProviderId As Long, ByVal szProvider As String, ByRef pcchProvider As Long) As Long
 
@@ -852,7 +852,7 @@ Module modICCWinCard
     ''' This blocks until some reader's state differs from its dwCurrentState or dwTimeout
     ''' milliseconds pass. New states come back in dwEventState.
     ''' </summary>
-    Public Declare Function SCardGetStatusChange Lib "winscard.dll" Alias "SCardGetStatusChangeA" (ByVal hContext As Long, ByVal dwTimeout As Long, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
+    Public Declare Function SCardGetStatusChange Lib "winscard.dll" Alias "SCardGetStatusChangeA" (ByVal hContext As IntPtr, ByVal dwTimeout As Integer, <[In], Out> ByVal rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Integer) As Integer
 
     Public Declare Function SCardIntroduceCardType Lib "winscard.dll" Alias "SCardIntroduceCardTypeA" (ByVal hContext As Long, ByVal szCardName As String, ByRef pguidPrimaryProvider As GUID, ByRef pguidInterfaces As GUID, ByVal dwInterfaceCount As Long, ByVal pbAtr As ByteArray, ByVal pbAtrMask As ByteArray, ByVal cbAtrLen As Long) As Long
 
@@ -874,9 +874,9 @@ Module modICCWinCard
     ''' </summary>
     Public Declare Function SCardListReaders Lib "winscard.dll" Alias "SCardListReadersA" (ByVal hContext As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As IntPtr) As Integer
 
-    Public Declare Function SCardLocateCards Lib "winscard.dll" Alias "SCardLocateCardsA" (ByVal hContext As Long, ByVal mszCards As String, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
+    Public Declare Function SCardLocateCards Lib "winscard.dll" Alias "SCardLocateCardsA" (ByVal hContext As IntPtr, ByVal mszCards As String, <[In], Out> ByVal rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Integer) As Integer
 
-    Public Declare Function SCardLocateCardsByATR Lib "winscard.dll" Alias "SCardLocateCardsByATRA" (ByVal hContext As Long, ByRef rgAtrMasks() As SCARD_ATRMASK, ByVal cAtrs As Long, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
+    Public Declare Function SCardLocateCardsByATR Lib "winscard.dll" Alias "SCardLocateCardsByATRA" (ByVal hContext As IntPtr, ByVal rgAtrMasks() As SCARD_ATRMASK, ByVal cAtrs As Integer, <[In], Out> ByVal rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Integer) As Integer
 
     Public Declare Function SCardReconnect Lib "winscard.dll" Alias "SCardReconnect" (ByVal hCard As Long, ByVal dwShareMode As Long, ByVal dwPreferredProtocols As Long, ByVal dwInitialization As Long, ByRef pdwActiveProtocol As Long) As Long
 
@@ -902,7 +902,7 @@ Module modICCWinCard
     ''' <summary>
     ''' Same native SCardTransmit as above, declared with a different parameter shape.
     ''' </summary>
-    Public Declare Function SCardTransmitLong Lib "winscard.dll" Alias "SCardTransmit" (ByVal hCard As Long, ByRef pioSendPci As SCARD_IO_REQUEST, ByRef pbSendBuffer As Byte, ByVal cbSendLength As Long, ByVal pioRecvPci As Long, ByRef pbRecvBuffer As Byte, ByRef pcbRecvLength As Long) As Long
+    Public Declare Function SCardTransmitLong Lib "winscard.dll" Alias "SCardTransmit" (ByVal hCard As IntPtr, ByRef pioSendPci As SCARD_IO_REQUEST, ByRef pbSendBuffer As Byte, ByVal cbSendLength As Integer, ByVal pioRecvPci As IntPtr, ByRef pbRecvBuffer As Byte, ByRef pcbRecvLength As Integer) As Integer
 
     Public Declare Function SCardUIDlgSelectCard Lib "scarddlg.dll" Alias "SCardUIDlgSelectCardA" (ByRef pDlgStruc As OPENCARDNAMEA_EX) As Long
 
@@ -1000,12 +1000,12 @@ Module modICCWinCard
     ''' DCBlength must hold the structure's size.
     ''' </summary>
     Public Structure DCB
-        Dim DCBlength As Long
-        Dim BaudRate As Long
-        Dim fBitFields As Long
-        Dim wReserved As Integer
-        Dim XonLim As Integer
-        Dim XoffLim As Integer
+        Dim DCBlength As Integer
+        Dim BaudRate As Integer
+        Dim fBitFields As Integer
+        Dim wReserved As Short
+        Dim XonLim As Short
+        Dim XoffLim As Short
         Dim ByteSize As Byte
         Dim Parity As Byte
         Dim StopBits As Byte
@@ -1014,7 +1014,7 @@ Module modICCWinCard
         Dim ErrorChar As Byte
         Dim EofChar As Byte
         Dim EvtChar As Byte
-        Dim wReserved1 As Integer
+        Dim wReserved1 As Short
     End Structure
     Public Structure COMMTIMEOUTS
         Dim ReadIntervalTimeout As Long
@@ -1039,11 +1039,11 @@ Module modICCWinCard
     Public Structure SCARD_READERSTATE
 
         Public szReader As String       'reader name
-        Public pvUserData As Long       'not used
-        Public dwCurrentState As Long   'current state (user sets)
-        Public dwEventState As Long     'current state (driver returns)
-        Public cbAtr As Long            'bytes returned in the ATR
-        Public rgbAtr() As Byte         'ATR
+        Public pvUserData As IntPtr     'not used
+        Public dwCurrentState As Integer 'current state (user sets)
+        Public dwEventState As Integer  'current state (driver returns)
+        Public cbAtr As Integer         'bytes returned in the ATR
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=36)> Public rgbAtr() As Byte 'ATR
 
     End Structure
 
@@ -1084,10 +1084,10 @@ Module modICCWinCard
 
     Public Structure GUID
 
-        Dim Data1 As Long
-        Dim Data2 As Integer
-        Dim Data3 As Integer
-        Public Data4() As Byte
+        Dim Data1 As Integer
+        Dim Data2 As Short
+        Dim Data3 As Short
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=8)> Public Data4() As Byte
 
     End Structure
 
@@ -1095,11 +1095,11 @@ Module modICCWinCard
 
     Public Structure SCARD_ATRMASK
 
-        Public cbAtr As Long
+        Public cbAtr As Integer
 
-        Public rgbAtr() As Byte
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=36)> Public rgbAtr() As Byte
 
-        Public rgbMask() As Byte
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=36)> Public rgbMask() As Byte
 
     End Structure
 
@@ -1280,13 +1280,13 @@ Module modICCWinCard
                     swallow = "NO"
                     eject = "NO"
                     capture = "NO"
-                    If (ary_long And -1L) <> 0 Then
+                    If (ary_long And &H1L) <> 0 Then
                         swallow = "YES"
                     End If
-                    If (ary_long And -1L) <> 0 Then
+                    If (ary_long And &H2L) <> 0 Then
                         eject = "YES"
                     End If
-                    If (ary_long And -1L) <> 0 Then
+                    If (ary_long And &H4L) <> 0 Then
                         capture = "YES"
                     End If
                     ary_str = "Card swallowing [" + swallow + "] Card ejection [" + eject + "] Card capture [" + capture + "]"
@@ -1411,7 +1411,7 @@ Module modICCWinCard
         ' result.
         If sHex <> "" Then
             For x = 1 To Len(Trim(sHex))
-                Select Case (Mid(sHex, x, 1))
+                Select Case (Mid(Trim(sHex), x, 1))
                     Case "0"    '= 30 binary = 0000
                         sBin = sBin & "0000"
                     Case "1"    '= 31 binary = 0001

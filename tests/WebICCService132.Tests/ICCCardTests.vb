@@ -86,4 +86,18 @@ Public Class ICCCardTests
         Assert.Equal("4:0?", mICC.unPack("4A0F"))
         Assert.Equal("4A0F", mICC.Pack("4:0?"))
     End Sub
+
+    <Fact>
+    Public Sub MechanismAttributeNamesEachMechanismByItsOwnBit()
+        Dim swallowOnly As New modICCWinCard.ByteArray With {.Bytes = {&H1, 0, 0, 0}}
+        Assert.Equal("Card swallowing [YES] Card ejection [NO] Card capture [NO]", show_byte_array_as(swallowOnly, 4, SHOW_AS_MECH))
+    End Sub
+
+    <Fact>
+    Public Sub NativeStructuresKeepTheWindowsLayout()
+        Assert.Equal(28, Runtime.InteropServices.Marshal.SizeOf(GetType(modICCWinCard.DCB)))
+        Assert.Equal(16, Runtime.InteropServices.Marshal.SizeOf(GetType(modICCWinCard.GUID)))
+        Assert.Equal(IntPtr.Size * 2 + 48, Runtime.InteropServices.Marshal.SizeOf(GetType(modICCWinCard.SCARD_READERSTATE)))
+        Assert.Equal(76, Runtime.InteropServices.Marshal.SizeOf(GetType(modICCWinCard.SCARD_ATRMASK)))
+    End Sub
 End Class
