@@ -317,6 +317,7 @@ Public Class clsCert
     Private mSignMessage As String
     Private mErrorCode As String
     Private hCertCtxPtr As Long
+    Private mPins As New List(Of GCHandle)
 
     Public Property oCertStore As IntPtr Implements ICertService.oCertStore
         Get
@@ -431,6 +432,8 @@ Public Class clsCert
         Catch ex As Exception
             RemoveStore = False
             mErrorCode = mRoutine & "RemoveStore Error=" & ex.Message
+        Finally
+            FreePins()
         End Try
     End Function
 
@@ -852,6 +855,8 @@ L0:     Dim mRes1 As Long = DeleteKeyContainer(m_KeyContainer)
         Catch ex As Exception
             mErrorCode = mRoutine & "CryptDecryptMessage Error=" & ex.Message
             GoTo L0
+        Finally
+            FreePins()
         End Try
         Return True
 L0:     Return False
@@ -895,6 +900,7 @@ L0:     Return False
 
         If l_signedblob = 0 Then
             mErrorCode = mRoutine & "CryptSignMessage Data Size Error=" & Err.LastDllError
+            FreePins()
             Return False
         End If
 
@@ -904,13 +910,16 @@ L0:     Return False
         If mRet = 0 Then
 
             mErrorCode = mRoutine & "CryptSignMessage Get Data  Error=" & Err.LastDllError
+            FreePins()
             Return False
         End If
 
         Dim strSignedBlob As String = BytesToHex(signedblob)
         mSignMessage = strSignedBlob
+        FreePins()
         Return True
-L0:     Return False
+L0:     FreePins()
+        Return False
     End Function
 
     Public Function VerifyMessage(ByVal iMsg As String) As Boolean Implements ICertService.VerifyMessage
@@ -975,6 +984,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & "PFXIsBlob Error=" & ex.Message
             Return False
+        Finally
+            FreePins()
         End Try
     End Function
 
@@ -996,6 +1007,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & "PFXIsBlobHex Error=" & ex.Message
             Return False
+        Finally
+            FreePins()
         End Try
     End Function
 
@@ -1022,6 +1035,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & "VerifyPFXPassword Error=" & ex.Message
             Return False
+        Finally
+            FreePins()
         End Try
     End Function
     Public Function ImportPFXCert(ByVal iPFXBlobFile As String, ByVal iPassWord As String) As IntPtr Implements ICertService.ImportPFXCert
@@ -1047,6 +1062,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & " ImportPFXCert Error=" & ex.Message
             Return 0
+        Finally
+            FreePins()
         End Try
 
         Return retPtr
@@ -1074,6 +1091,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & " ImportPFXCert Error=" & ex.Message
             Return 0
+        Finally
+            FreePins()
         End Try
 
         Return retPtr
@@ -1101,6 +1120,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & " ImportPFXCertHex Error=" & ex.Message
             Return 0
+        Finally
+            FreePins()
         End Try
 
         Return retPtr
@@ -1132,6 +1153,8 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & "ExportPFXCert Error=" & ex.Message
             Return Nothing
+        Finally
+            FreePins()
         End Try
     End Function
 
@@ -1309,8 +1332,15 @@ L0:     Return ""
     Private Function VarPtr(ByVal e As Object) As IntPtr
         Dim gch As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
         Dim pobj As IntPtr = gch.AddrOfPinnedObject()
-        gch.Free()
+        mPins.Add(gch)
         Return CType(pobj, IntPtr)
     End Function
+
+    Private Sub FreePins()
+        For Each gch As GCHandle In mPins
+            gch.Free()
+        Next
+        mPins.Clear()
+    End Sub
 End Class
 End Namespace
