@@ -218,7 +218,7 @@ Public Class clsCert
     ByVal pvPara As IntPtr) As IntPtr
 
     Private Declare Function CryptReleaseContext Lib "Advapi32.dll" _
-        (ByRef hProv As IntPtr, ByVal dwFlags As Integer) As Boolean
+        (ByVal hProv As IntPtr, ByVal dwFlags As Integer) As Boolean
 
 
     Private Declare Function CertOpenSystemStoreA Lib "Crypt32.dll" (ByVal hProv As IntPtr, _
@@ -794,8 +794,6 @@ L0:     FindCert = 0
                 GoTo L0
             End If
 
-            Dim mRet As Long = CryptReleaseContext(hCryptProv, 0)
-
             Dim Encrypt As String = BytesToHex(pbEncrypt)
             mEncryptMessage = Encrypt
 
@@ -1174,8 +1172,7 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
                 mErrorCode = ""
             End If
         End If
-l0:     CryptReleaseContext(hProv, 0)
-        Dim mRet As Long = CryptReleaseContext(hProv, 0)
+l0:     Dim mRet As Long = CryptReleaseContext(hProv, 0)
         Return CStr(mRet)
     End Function
 

@@ -579,7 +579,7 @@ int32_t CryptAcquireContextA(intptr_t *phProv, const char *pszContainer, const c
     return 1;
 }
 
-int32_t CryptReleaseContext(intptr_t *phProv, int32_t dwFlags)
+int32_t CryptReleaseContext(intptr_t hProv, int32_t dwFlags)
 {
-    return *phProv ? 1 : fail(NTE_BAD_UID);
+    return hProv ? 1 : fail(NTE_BAD_UID);
 }
