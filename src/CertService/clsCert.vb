@@ -229,12 +229,12 @@ Public Class clsCert
         ByVal dwFlags As Integer) As Long
 
     Public Declare Function CertFindCertificateInStore Lib "Crypt32.dll" _
-    (ByVal hCertStore As Long, _
-    ByVal dwCertEncodingType As Long, _
-    ByVal dwFindFlags As Long, _
-    ByVal dwFindType As Long,
+    (ByVal hCertStore As IntPtr, _
+    ByVal dwCertEncodingType As Integer, _
+    ByVal dwFindFlags As Integer, _
+    ByVal dwFindType As Integer,
     <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pvFindPara As String, _
-    ByVal pPrevCertContext As Long) As Long
+    ByVal pPrevCertContext As IntPtr) As IntPtr
 
     Public Declare Function CertFreeCertificateContext Lib "Crypt32.dll" (ByVal hCertContext As IntPtr) As Long
 

@@ -324,10 +324,10 @@ int32_t CertUnregisterSystemStore(const uint16_t *pvSystemStore, int32_t dwFlags
     return r ? fail(err) : 1;
 }
 
-int64_t CertFindCertificateInStore(int64_t hCertStore, int64_t dwCertEncodingType, int64_t dwFindFlags,
-                                   int64_t dwFindType, const char *pvFindPara, int64_t pPrevCertContext)
+intptr_t CertFindCertificateInStore(STORE *hCertStore, int32_t dwCertEncodingType, int32_t dwFindFlags,
+                                    int32_t dwFindType, const char *pvFindPara, CTX *pPrevCertContext)
 {
-    STORE *s = (STORE *)(intptr_t)hCertStore;
+    STORE *s = hCertStore;
     for (int i = 0; i < s->n; i++) {
         BIO *b = BIO_new(BIO_s_mem());
         char *subject;
