@@ -51,7 +51,7 @@ Public Class clsCert
     Private Const CERT_STORE_CERTIFICATE_CONTEXT_FLAG As Integer = 2
 
     Private Const szOID_RSA_MD5 As String = "1.2.840.113549.2.5"
-    Private Const szOID_RSA_RC4 As String = "1.2.840.113549.3.4"
+    Private Const szOID_NIST_AES256_CBC As String = "2.16.840.1.101.3.4.1.42"
     Private Const ERROR_MORE_DATA As Long = 234&
     Private Const CRYPT_E_NO_KEY_PROPERTY As Long = &H8009200B
     Private Const EXPORT_PRIVATE_KEYS = &H4
@@ -774,7 +774,7 @@ L0:     FindCert = 0
             ' Initialize encrypted message parameter
             EncryptPara.dwMsgEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
             EncryptPara.hCryptProv = hCryptProv
-            EncryptPara.ContentEncryptionAlgorithm.pszObjId = szOID_RSA_RC4
+            EncryptPara.ContentEncryptionAlgorithm.pszObjId = szOID_NIST_AES256_CBC
             EncryptPara.cbSize = Marshal.SizeOf(EncryptPara)
             Dim sEncrypt As String = iMsg
             pbToBeEncrypted = EncodingGetBytes(sEncrypt)    '加密信息

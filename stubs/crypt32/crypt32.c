@@ -81,7 +81,7 @@ typedef struct {
 
 __attribute__((constructor)) static void load_providers(void)
 {
-    OSSL_PROVIDER_load(NULL, "legacy");     /* RC4, the content algorithm clsCert names */
+    OSSL_PROVIDER_load(NULL, "legacy");     /* RC4, for messages that clsCert encrypted with it */
     OSSL_PROVIDER_load(NULL, "default");
 }
 

@@ -120,7 +120,7 @@ Public Class CertServiceTests
         Dim context = c.FindCert(c.ImportPFXCert(FilePath("user.pfx"), Password), Subject)
         Assert.True(c.EncryptMessage(context, Message), c.oErrorCode)
         File.WriteAllBytes(FilePath("enc.der"), c.HexToBytes(c.oEncryptMessage))
-        Assert.Equal(0, OpenSsl(Folder, "cms -decrypt -inform DER -in enc.der -inkey key.pem -recip cert.pem -provider legacy -provider default -out dec.txt"))
+        Assert.Equal(0, OpenSsl(Folder, "cms -decrypt -inform DER -in enc.der -inkey key.pem -recip cert.pem -out dec.txt"))
         Assert.Equal(Message, File.ReadAllText(FilePath("dec.txt")))
         c.AddContextToStore(c.OpenStore(storeName), context)
         Dim other = NewCert()
