@@ -778,7 +778,7 @@ L0:     FindCert = 0
             EncryptPara.cbSize = Marshal.SizeOf(EncryptPara)
             Dim sEncrypt As String = iMsg
             pbToBeEncrypted = EncodingGetBytes(sEncrypt)    '加密信息
-            Dim pcbToBeEncrypted As Long = Len(sEncrypt)    '加密信息长度
+            Dim pcbToBeEncrypted As Long = pbToBeEncrypted.Length    '加密信息长度
             Dim pcbEncryptedBlob As Long = 0
             hRes = CryptEncryptMessage(EncryptPara, 1, t(0), pbToBeEncrypted, pcbToBeEncrypted, Nothing, pcbEncryptedBlob)
 

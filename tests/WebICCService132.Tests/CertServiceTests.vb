@@ -126,6 +126,9 @@ Public Class CertServiceTests
         Dim other = NewCert()
         Assert.True(other.DecryptMessage(other.OpenStore(storeName), c.oEncryptMessage), other.oErrorCode)
         Assert.Equal(Message, other.oDecryptMessage)
+        Assert.True(c.EncryptMessage(context, "中文訊息 " & Message), c.oErrorCode)
+        Assert.True(other.DecryptMessage(other.OpenStore(storeName), c.oEncryptMessage), other.oErrorCode)
+        Assert.Equal("中文訊息 " & Message, other.oDecryptMessage)
         c.RemoveStore(storeName)
     End Sub
 
