@@ -50,7 +50,7 @@ Public Class clsCert
 
     Private Const CERT_STORE_CERTIFICATE_CONTEXT_FLAG As Integer = 2
 
-    Private Const szOID_RSA_MD5 As String = "1.2.840.113549.2.5"
+    Private Const szOID_NIST_sha256 As String = "2.16.840.1.101.3.4.2.1"
     Private Const szOID_NIST_AES256_CBC As String = "2.16.840.1.101.3.4.1.42"
     Private Const ERROR_MORE_DATA As Long = 234&
     Private Const CRYPT_E_NO_KEY_PROPERTY As Long = &H8009200B
@@ -881,7 +881,7 @@ L0:     Return False
 
         signally.dwMsgEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
         signally.pSigningCert = CInt(iCertContext)
-        signally.HashAlgorithm.pszObjId = szOID_RSA_MD5
+        signally.HashAlgorithm.pszObjId = szOID_NIST_sha256
         signally.pvHashAuxInfo = 0
         signally.cMsgCert = 1
         Signer(0) = iCertContext
