@@ -877,7 +877,7 @@ L0:     Return False
 
         Dim plData As String = iMsg
         Dim plBytes() As Byte = EncodingGetBytes(plData)
-        Dim l_plData As Long = Len(plData)
+        Dim l_plData As Long = plBytes.Length
 
         signally.dwMsgEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
         signally.pSigningCert = CInt(iCertContext)
