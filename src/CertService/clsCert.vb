@@ -1241,11 +1241,10 @@ l0:     Dim mRet As Long = CryptReleaseContext(hProv, 0)
         mRoutine = "WriteFile-"
         mErrorCode = ""
         Try
-            Dim mSw As StreamWriter
-            mSw = New StreamWriter(iPath)
-            Dim s As String = iMsg
-            mSw.WriteLine(s)
-            mSw.Close()
+            Using mSw As New StreamWriter(iPath)
+                Dim s As String = iMsg
+                mSw.WriteLine(s)
+            End Using
         Catch ex As Exception
             mErrorCode = mRoutine & "WriteFile Error=" & ex.Message
             GoTo L0
