@@ -179,7 +179,7 @@ Public Class frmMain
             listener1.Start()
             listener1.BeginGetContext(AddressOf Listener1Callback, listener1).AsyncWaitHandle.WaitOne()
         Catch ex As Exception
-            mProd.writeLog(logfile, ex.ToString)
+            If Not TypeOf ex Is ThreadAbortException Then mProd.writeLog(logfile, ex.ToString)
         End Try
     End Sub
     Public Sub Listener1Callback(result As IAsyncResult)
