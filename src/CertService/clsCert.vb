@@ -26,9 +26,9 @@ Public Class clsCert
     Private Const CRYPT_DELETEKEYSET As Integer = &H10&
     Private Const CRYPT_MACHINE_KEYSET As Integer = &H20
     Private m_KeyContainer As String = "Cert"
-    Private m_KEYSETm As String = CStr(CRYPT_MACHINE_KEYSET)
-    Private m_KEYSET As String = CStr(40)
-    Private m_KEYSETd As String = CStr(48)
+    Private m_KEYSETm As Integer = CRYPT_MACHINE_KEYSET
+    Private m_KEYSET As Integer = CRYPT_MACHINE_KEYSET Or CRYPT_NEWKEYSET
+    Private m_KEYSETd As Integer = CRYPT_MACHINE_KEYSET Or CRYPT_DELETEKEYSET
     Private m_CSP As String = Nothing
     '--- CRYPT_DECODE_MSG_TYPE -----------
     'dwMsgEncodingType FLAG
@@ -407,9 +407,7 @@ Public Class clsCert
         mErrorCode = ""
         RemoveStore = False
         Try
-            Dim myStore As New X509Store
-
-            myStore = New X509Store(iStoreName, StoreLocation.CurrentUser)
+            Dim myStore As New X509Store(iStoreName, StoreLocation.CurrentUser)
             myStore.Open(OpenFlags.ReadWrite)
             Dim oCertElement As X509Certificate2
             Dim myX509Enumerator As X509Certificate2Enumerator = New X509Certificate2Collection(myStore.Certificates).GetEnumerator
@@ -460,7 +458,6 @@ Public Class clsCert
         GetCertSerialFromContext = ""
         mRoutine = "GetCertSerialFromStore-"
         mErrorCode = ""
-        mErrorCode = ""
         Try
             Dim lngDataLen As Long
             If CertSerializeCertificateStoreElement(iCertContext, 0, Nothing, lngDataLen) = 0 Then
@@ -488,12 +485,11 @@ Public Class clsCert
     Public Function SetCertSerialToStore(ByVal iCertStore As IntPtr, ByVal iCertSerial As String) As Boolean Implements ICertService.SetCertSerialToStore
         mRoutine = "SetCertSerialToStore-"
         mErrorCode = ""
-        mErrorCode = ""
 
         Dim arrData() As Byte = HexToBytes(iCertSerial)
         Dim lngDataLen As Long = arrData.Length
         Try
-            If CBool(CertAddSerializedElementToStore(iCertStore, arrData, lngDataLen, CERT_STORE_ADD_REPLACE_EXISTING, 0, CERT_STORE_CERTIFICATE_CONTEXT_FLAG, Nothing, Nothing) = 0) Then
+            If CertAddSerializedElementToStore(iCertStore, arrData, lngDataLen, CERT_STORE_ADD_REPLACE_EXISTING, 0, CERT_STORE_CERTIFICATE_CONTEXT_FLAG, Nothing, Nothing) = 0 Then
                 mErrorCode = mRoutine & "CertAddSerializedElementToStore Error=" & Err.LastDllError
                 Return False
             End If
@@ -546,7 +542,7 @@ Public Class clsCert
 
 
     Public Function AddX509ToStore(ByVal iStoreName As String, ByVal iX509 As String) As Boolean Implements ICertService.AddX509ToStore
-        Dim myStore = New X509Store
+        Dim myStore As X509Store
         mRoutine = "AddX509ToStore-"
         mErrorCode = ""
         AddX509ToStore = False
@@ -565,7 +561,7 @@ Public Class clsCert
     End Function
 
     Public Function RemoveX509FromStore(ByVal iStoreName As String, ByVal iX509 As String) As Boolean Implements ICertService.RemoveX509FromStore
-        Dim myStore = New X509Store
+        Dim myStore As X509Store
         mRoutine = "RemoveX509FromStore-"
         mErrorCode = ""
         RemoveX509FromStore = False
@@ -590,13 +586,11 @@ Public Class clsCert
         Try
             mRoutine = "AddContextToStore-"
             mErrorCode = ""
-            Dim hRes As IntPtr
-            hRes = iCertStore
-            If hRes = 0 Then
+            If iCertStore = 0 Then
                 mErrorCode = mRoutine & "CertOpenSystemStore Error=" & Err.LastDllError
                 GoTo L0
             End If
-            If Not CertAddCertificateContextToStore(hRes, iCertContext, CERT_STORE_ADD_REPLACE_EXISTING, cntxPtr) Then
+            If Not CertAddCertificateContextToStore(iCertStore, iCertContext, CERT_STORE_ADD_REPLACE_EXISTING, cntxPtr) Then
                 mErrorCode = mRoutine & "CertAddCertificateContextToStore Error=" & Err.LastDllError
                 GoTo L0
             End If
@@ -669,7 +663,6 @@ L0:     FindCert = 0
         '----------------------------------------------------------------
         Try
             mRoutine = "GetSignCert-"
-            mErrorCode = ""
             mErrorCode = ""
             '1-----Open CertSotre
             mCertStore = CertOpenSystemStoreA(0, pszStoreName)
@@ -769,15 +762,13 @@ L0:     FindCert = 0
             End If
 
             t(0) = iCertContext
-            Dim CertPtr As IntPtr = t(0)
 
             ' Initialize encrypted message parameter
             EncryptPara.dwMsgEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
             EncryptPara.hCryptProv = hCryptProv
             EncryptPara.ContentEncryptionAlgorithm.pszObjId = szOID_NIST_AES256_CBC
             EncryptPara.cbSize = Marshal.SizeOf(EncryptPara)
-            Dim sEncrypt As String = iMsg
-            pbToBeEncrypted = EncodingGetBytes(sEncrypt)    '加密信息
+            pbToBeEncrypted = EncodingGetBytes(iMsg)    '加密信息
             Dim pcbToBeEncrypted As Long = pbToBeEncrypted.Length    '加密信息长度
             Dim pcbEncryptedBlob As Long = 0
             hRes = CryptEncryptMessage(EncryptPara, 1, t(0), pbToBeEncrypted, pcbToBeEncrypted, Nothing, pcbEncryptedBlob)
@@ -794,18 +785,17 @@ L0:     FindCert = 0
                 GoTo L0
             End If
 
-            Dim Encrypt As String = BytesToHex(pbEncrypt)
-            mEncryptMessage = Encrypt
+            mEncryptMessage = BytesToHex(pbEncrypt)
 
         Catch ex As Exception
             mErrorCode = mRoutine & "CryptSignMessage Error=" & ex.Message
             GoTo L0
         End Try
-        Dim mRes As Long = DeleteKeyContainer(m_KeyContainer)
-        Dim mRet1 As Long = CryptReleaseContext(hCryptProv, 0)
+        DeleteKeyContainer(m_KeyContainer)
+        CryptReleaseContext(hCryptProv, 0)
         Return True
-L0:     Dim mRes1 As Long = DeleteKeyContainer(m_KeyContainer)
-        Dim mRet2 As Long = CryptReleaseContext(hCryptProv, 0)
+L0:     DeleteKeyContainer(m_KeyContainer)
+        CryptReleaseContext(hCryptProv, 0)
         Return False
     End Function
 
@@ -845,8 +835,7 @@ L0:     Dim mRes1 As Long = DeleteKeyContainer(m_KeyContainer)
                 GoTo L0
             End If
 
-            Dim dataDecrypt As String = EncodingGetString(plEncryptedBlob)               '解密还原信息
-            mDecryptMessage = dataDecrypt
+            mDecryptMessage = EncodingGetString(plEncryptedBlob)               '解密还原信息
 
             DecryptMessage = True
 
@@ -861,40 +850,37 @@ L0:     Return False
     End Function
 
     Public Function SignMessage(ByVal iCertContext As Long, ByVal iMsg As String) As Boolean
-        Dim signally As CRYPT_SIGN_MESSAGE_PARA
+        Dim SignPara As CRYPT_SIGN_MESSAGE_PARA
         Dim signedblob() As Byte
         Dim l_signedblob As Long
 
         Dim Signer(1) As Long
         Dim Signer_p(1) As Long
-        Dim th(1) As String
-        Dim bl(1) As Long
 
         On Error GoTo L0
         mRoutine = "SignMessage-"
         mErrorCode = ""
         mSignMessage = ""
 
-        Dim plData As String = iMsg
-        Dim plBytes() As Byte = EncodingGetBytes(plData)
+        Dim plBytes() As Byte = EncodingGetBytes(iMsg)
         Dim l_plData As Long = plBytes.Length
 
-        signally.dwMsgEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
-        signally.pSigningCert = CInt(iCertContext)
-        signally.HashAlgorithm.pszObjId = szOID_NIST_sha256
-        signally.pvHashAuxInfo = 0
-        signally.cMsgCert = 1
+        SignPara.dwMsgEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
+        SignPara.pSigningCert = CInt(iCertContext)
+        SignPara.HashAlgorithm.pszObjId = szOID_NIST_sha256
+        SignPara.pvHashAuxInfo = 0
+        SignPara.cMsgCert = 1
         Signer(0) = iCertContext
-        signally.rgpMsgCert = VarPtr(Signer(0))
-        signally.cMsgCrl = 0
-        signally.cAuthAttr = 0
-        signally.cUnauthAttr = 0
-        signally.dwFlags = 0
-        signally.dwInnerContentType = 0
-        signally.cbSize = Marshal.SizeOf(signally)
+        SignPara.rgpMsgCert = VarPtr(Signer(0))
+        SignPara.cMsgCrl = 0
+        SignPara.cAuthAttr = 0
+        SignPara.cUnauthAttr = 0
+        SignPara.dwFlags = 0
+        SignPara.dwInnerContentType = 0
+        SignPara.cbSize = Marshal.SizeOf(SignPara)
 
         Signer_p(0) = VarPtr(Signer(0))
-        Dim mRet As Long = CryptSignMessage(signally, 1, 0, plBytes, l_plData, Nothing, l_signedblob)
+        Dim mRet As Long = CryptSignMessage(SignPara, 1, 0, plBytes, l_plData, Nothing, l_signedblob)
 
         If l_signedblob = 0 Then
             mErrorCode = mRoutine & "CryptSignMessage Data Size Error=" & Err.LastDllError
@@ -904,7 +890,7 @@ L0:     Return False
 
         ReDim signedblob(l_signedblob - 1)
 
-        mRet = CryptSignMessage(signally, 1, 0, plBytes, l_plData, signedblob, l_signedblob)
+        mRet = CryptSignMessage(SignPara, 1, 0, plBytes, l_plData, signedblob, l_signedblob)
         If mRet = 0 Then
 
             mErrorCode = mRoutine & "CryptSignMessage Get Data  Error=" & Err.LastDllError
@@ -912,8 +898,7 @@ L0:     Return False
             Return False
         End If
 
-        Dim strSignedBlob As String = BytesToHex(signedblob)
-        mSignMessage = strSignedBlob
+        mSignMessage = BytesToHex(signedblob)
         FreePins()
         Return True
 L0:     FreePins()
@@ -937,9 +922,8 @@ L0:     FreePins()
                 End If
 
             End If
-            Dim s As String = iMsg
-            Dim pbSigned() As Byte = HexToBytes(s)
-            Dim cbSigned As Integer = Len(s) / 2
+            Dim pbSigned() As Byte = HexToBytes(iMsg)
+            Dim cbSigned As Integer = Len(iMsg) / 2
             VerifyPara.dwMsgAndCertEncodingType = X509_ASN_ENCODING + PKCS_7_ASN_ENCODING
             VerifyPara.hCryptProv = hCryptProv
             VerifyPara.pfnGetSignerCertificate = 0
@@ -953,13 +937,13 @@ L0:     FreePins()
                 mErrorCode = mRoutine & "CryptVerifyMessageSignature Get Data  Error=" & Err.LastDllError
                 GoTo L0
             End If
-            Dim m_bl As Long = CryptReleaseContext(hCryptProv, 0)
+            CryptReleaseContext(hCryptProv, 0)
         Catch ex As Exception
             mErrorCode = mRoutine & "CryptVerifyMessageSignature Error=" & ex.Message
             GoTo L0
         End Try
         Return bVerified
-L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
+L0:     CryptReleaseContext(hCryptProv, 0)
         Return False
     End Function
 
@@ -969,8 +953,7 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         PFXIsBlob = False
         Dim blob As CRYPT_DATA_BLOB
         Try   ' Only certificate container files have the .PFX extension
-            Dim pfxFile As String = iPFXBlobFile     ' Read the certificate container into memory
-            Dim byteArray() As Byte = GetFileBytes(pfxFile)
+            Dim byteArray() As Byte = GetFileBytes(iPFXBlobFile)     ' Read the certificate container into memory
             blob.cbData = byteArray.Length
             Dim ptr As IntPtr = VarPtr(byteArray)
             blob.pbData = ptr  ' Verify the contents of the CRYPT_DATA_BLOB structure
@@ -1018,14 +1001,13 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
         Try   ' Get and store the password 
             ' Only certificate container files have the .PFX extension
             '本版检证的个人证书是pfx 格式
-            Dim pfxFile As String = iPFXBlobFile     ' Read the certificate container into memory
-            Dim byteArray() As Byte = GetFileBytes(pfxFile)
+            Dim byteArray() As Byte = GetFileBytes(iPFXBlobFile)     ' Read the certificate container into memory
             blob.cbData = byteArray.Length
             Dim ptr As IntPtr = VarPtr(byteArray)
             blob.pbData = ptr  ' Verify the contents of the CRYPT_DATA_BLOB structure
             Dim password() As Byte = EncodingGetBytes(iPassWord)
-            Dim pyass As IntPtr = VarPtr(iPassWord)
-            VerifyPFXPassword = PFXVerifyPassword(blob, pyass, 0)
+            Dim pwdPtr As IntPtr = VarPtr(iPassWord)
+            VerifyPFXPassword = PFXVerifyPassword(blob, pwdPtr, 0)
             If Not VerifyPFXPassword Then
                 mErrorCode = mRoutine & "PFXVerifyPassword Error=" & Err.LastDllError
                 Return False
@@ -1039,21 +1021,18 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
     End Function
     Public Function ImportPFXCert(ByVal iPFXBlobFile As String, ByVal iPassWord As String) As IntPtr Implements ICertService.ImportPFXCert
         Dim blob As CRYPT_DATA_BLOB
-        Dim cntxPtr(1) As IntPtr
         mRoutine = "ImportPFXCert-"
         mErrorCode = ""
         Dim retPtr As IntPtr
         Try   ' Only certificate container files have the .PFX extension
-            Dim pfxFile As String = iPFXBlobFile     ' Read the certificate container into memory
-            Dim byteArray() As Byte = GetFileBytes(pfxFile)
+            Dim byteArray() As Byte = GetFileBytes(iPFXBlobFile)     ' Read the certificate container into memory
             blob.cbData = byteArray.Length
             Dim ptr As IntPtr = VarPtr(byteArray)
             blob.pbData = ptr     ' Get or store the password 
-            Dim pwd As String = iPassWord
-            Dim password() As Byte = EncodingGetBytes(pwd)
-            Dim pyass As IntPtr = VarPtr(pwd)
+            Dim password() As Byte = EncodingGetBytes(iPassWord)
+            Dim pwdPtr As IntPtr = VarPtr(iPassWord)
 
-            retPtr = PFXImportCertStore(blob, pyass, 0)
+            retPtr = PFXImportCertStore(blob, pwdPtr, 0)
             If retPtr = 0 Then
                 mErrorCode = mRoutine & "PFXImportCertStore Error=" & Err.LastDllError
             End If
@@ -1069,7 +1048,6 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
     End Function
     Public Function ImportPFXCertFromBytes(ByVal iPFXBlobBytes() As Byte, ByVal iPassWord As String) As IntPtr Implements ICertService.ImportPFXCertFromBytes
         Dim blob As CRYPT_DATA_BLOB
-        Dim cntxPtr(1) As IntPtr
         mRoutine = "ImportPFXCertFromBytes-"
         mErrorCode = ""
         Dim retPtr As IntPtr
@@ -1078,11 +1056,10 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
             blob.cbData = byteArray.Length
             Dim ptr As IntPtr = VarPtr(byteArray)
             blob.pbData = ptr     ' Get or store the password 
-            Dim pwd As String = iPassWord
-            Dim password() As Byte = EncodingGetBytes(pwd)
-            Dim pyass As IntPtr = VarPtr(pwd)
+            Dim password() As Byte = EncodingGetBytes(iPassWord)
+            Dim pwdPtr As IntPtr = VarPtr(iPassWord)
 
-            retPtr = PFXImportCertStore(blob, pyass, 0)
+            retPtr = PFXImportCertStore(blob, pwdPtr, 0)
             If retPtr = 0 Then
                 mErrorCode = mRoutine & "PFXImportCertStore Error=" & Err.LastDllError
             End If
@@ -1098,7 +1075,6 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
     End Function
     Public Function ImportPFXCertFromHex(ByVal iPFXBlobHex As String, ByVal iPassWord As String) As IntPtr Implements ICertService.ImportPFXCertFromHex
         Dim blob As CRYPT_DATA_BLOB
-        Dim hCertStore(1) As IntPtr
         mRoutine = "ImportPFXCertFromHex-"
         mErrorCode = ""
         Dim retPtr As Long
@@ -1107,11 +1083,10 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
             blob.cbData = byteArray.Length
             Dim ptr As IntPtr = VarPtr(byteArray)
             blob.pbData = ptr     ' Get or store the password 
-            Dim pwd As String = iPassWord
-            Dim password() As Byte = EncodingGetBytes(pwd)
-            Dim pyass As IntPtr = VarPtr(pwd)
+            Dim password() As Byte = EncodingGetBytes(iPassWord)
+            Dim pwdPtr As IntPtr = VarPtr(iPassWord)
 
-            retPtr = PFXImportCertStore(blob, pyass, 0)
+            retPtr = PFXImportCertStore(blob, pwdPtr, 0)
             If retPtr = 0 Then
                 mErrorCode = mRoutine & "PFXImportCertStore Error=" & Err.LastDllError
             End If
@@ -1128,26 +1103,23 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
 
     Public Function ExportPFXCert(ByVal iCertStore As IntPtr, ByVal iPassword As String) As String Implements ICertService.ExportPFXCert
         Dim blob As CRYPT_DATA_BLOB
-        Dim cntxPtr(1) As IntPtr
         mRoutine = "ExportPFXCert-"
         mErrorCode = ""
         Try
             blob.cbData = 0
             blob.pbData = Nothing
-            Dim pwd As String = iPassword
-            Dim password() As Byte = EncodingGetBytes(pwd)
-            Dim pyass As IntPtr = VarPtr(pwd)
-            If PFXExportCertStoreEx(iCertStore, blob, pyass, 0, EXPORT_PRIVATE_KEYS) = 0 Then
+            Dim password() As Byte = EncodingGetBytes(iPassword)
+            Dim pwdPtr As IntPtr = VarPtr(iPassword)
+            If PFXExportCertStoreEx(iCertStore, blob, pwdPtr, 0, EXPORT_PRIVATE_KEYS) = 0 Then
                 mErrorCode = mRoutine & "PFXExportCertStoreEx Get Size Error=" & Err.LastDllError
             End If
             Dim byteArray(blob.cbData - 1) As Byte
             Dim ptr As IntPtr = VarPtr(byteArray)
             blob.pbData = ptr
-            If PFXExportCertStoreEx(iCertStore, blob, pyass, 0, EXPORT_PRIVATE_KEYS) = 0 Then
+            If PFXExportCertStoreEx(iCertStore, blob, pwdPtr, 0, EXPORT_PRIVATE_KEYS) = 0 Then
                 mErrorCode = mRoutine & "PFXExportCertStoreEx Get Data Error=" & Err.LastDllError
             End If
-            Dim strCert As String = BytesToHex(byteArray)
-            Return strCert
+            Return BytesToHex(byteArray)
         Catch ex As Exception
             mErrorCode = mRoutine & "ExportPFXCert Error=" & ex.Message
             Return Nothing
@@ -1158,9 +1130,6 @@ L0:     Dim m_bl1 As Long = CryptReleaseContext(hCryptProv, 0)
 
     Public Function DeleteKeyContainer(ByVal strKeyContainer As String) As String Implements ICertService.DeleteKeyContainer
         Dim hProv As IntPtr = IntPtr.Zero
-        Dim recipientCert As IntPtr = IntPtr.Zero
-        Dim pbDecoded As IntPtr
-        Dim pcbDecoded As IntPtr
         On Error GoTo l0
         Dim mRoutine As String = "DeleteKeyContainer"
         mErrorCode = ""
@@ -1189,7 +1158,6 @@ l0:     Dim mRet As Long = CryptReleaseContext(hProv, 0)
                     byteCount += n
                     byteLen -= n
                 End While
-                byteLen = bytes.Length
                 Return bytes
             End Using
         Catch ex As Exception
@@ -1212,7 +1180,6 @@ l0:     Dim mRet As Long = CryptReleaseContext(hProv, 0)
                     byteCount += n
                     byteLen -= n
                 End While
-                byteLen = bytes.Length
                 ReadPFXBlobToHex = BytesToHex(bytes)
             End Using
         Catch ex As Exception
@@ -1242,8 +1209,7 @@ l0:     Dim mRet As Long = CryptReleaseContext(hProv, 0)
         mErrorCode = ""
         Try
             Using mSw As New StreamWriter(iPath)
-                Dim s As String = iMsg
-                mSw.WriteLine(s)
+                mSw.WriteLine(iMsg)
             End Using
         Catch ex As Exception
             mErrorCode = mRoutine & "WriteFile Error=" & ex.Message
@@ -1304,7 +1270,7 @@ L0:     Return ""
         Dim I As Integer
         For I = 0 To UBound(strBytes)
             If (strBytes(I) = 0) Then
-                strBytes(I) = CRYPT_MACHINE_KEYSET
+                strBytes(I) = Asc(" ")
             End If
         Next
         Return Trim(System.Text.Encoding.Default.GetString(strBytes))
@@ -1329,7 +1295,7 @@ L0:     Return ""
         Dim gch As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
         Dim pobj As IntPtr = gch.AddrOfPinnedObject()
         mPins.Add(gch)
-        Return CType(pobj, IntPtr)
+        Return pobj
     End Function
 
     Private Sub FreePins()
