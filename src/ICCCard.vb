@@ -105,7 +105,6 @@ Public Class ICCCard
     Public Function GetCardReaderCnt() As String
         On Error GoTo recover
         oErrorCode = ""
-        oErrorCode = ""
         For i As Integer = 0 To 9
             CardListArray(i) = ""
         Next
@@ -141,10 +140,9 @@ recover:
         If reader_is_connected And context_handle <> 0 Then
             card_handle = 0
             currently_active_protocol = -1
-            ' Share mode 1 is SCARD_SHARE_EXCLUSIVE, so other applications cannot use the card
-            ' while this handle is open.
+            ' Other applications cannot use the card while this handle is open.
             ErrorCode = SCardConnect(context_handle,
-                                    current_reader_name, 1,
+                                    current_reader_name, SCARD_SHARE_EXCLUSIVE,
                                     SCARD_PROTOCOL_T0 Or SCARD_PROTOCOL_T1, card_handle,
                                     currently_active_protocol)
             If ErrorCode <> SCARD_S_SUCCESS Then
@@ -178,11 +176,11 @@ recover:
             DisconnectCard()
             card_handle = 0
             currently_active_protocol = -1
-            ' Share mode 3 is SCARD_SHARE_DIRECT with no protocol. It opens the reader even with
-            ' no card present, so status queries work on an empty reader.
+            ' A direct connection with no protocol opens the reader even with no card present, so
+            ' status queries work on an empty reader.
             ErrorCode = SCardConnect(context_handle,
-                                    current_reader_name, 3,
-                                    0, card_handle,
+                                    current_reader_name, SCARD_SHARE_DIRECT,
+                                    SCARD_PROTOCOL_UNDEFINED, card_handle,
                                     currently_active_protocol)
             ' A failure here clears CardConnectFlag but sets no oErrorCode, which is why
             ' GetCardStatus tests the flag instead.
@@ -232,8 +230,8 @@ recover:
         If Len(oErrorCode) > 0 Then
             Return ""
         End If
-        PcchReaderLen = 255
-        pcbAtrLen = 255
+        PcchReaderLen = DEFAULT_BUFFER_SIZE
+        pcbAtrLen = DEFAULT_BUFFER_SIZE
         szReaderName = Space(PcchReaderLen) & Chr(&H0)
         connect_status_result = SCardStatus(card_handle,
                               szReaderName, PcchReaderLen,
@@ -242,15 +240,15 @@ recover:
         If connect_status_result <> SCARD_S_SUCCESS Then
             oErrorCode = "ConnectGetStatus-ScardStatus Error"
         Else
-            ' Windows card states: 1 (absent) gives "N". 5 and 6 (negotiable, specific) give "Y".
-            ' 2, 3, 4 and any other value give empty.
+            ' An absent card gives "N", a negotiable or specific one "Y", and any other state
+            ' gives empty.
             Select Case dwState
-                Case &H1
+                Case SCARD_ABSENT
                     rtnStr = "N"
-                Case &H3
-                Case &H5
+                Case SCARD_SWALLOWED
+                Case SCARD_NEGOTIABLE
                     rtnStr = "Y"
-                Case &H6
+                Case SCARD_SPECIFIC
                     rtnStr = "Y"
                 Case Else
                     rtnStr = ""
@@ -267,8 +265,7 @@ recover:
         If card_handle <> 0 Then
             ' SCardCancel ends any wait pending on the context before the card handle is dropped.
             ErrorCode = SCardCancel(context_handle)
-            ' Disposition 1 is SCARD_RESET_CARD, so the card is reset on disconnect.
-            ErrorCode = SCardDisconnect(card_handle, 1)
+            ErrorCode = SCardDisconnect(card_handle, SCARD_RESET_CARD)
             If ErrorCode <> SCARD_S_SUCCESS Then
                 oErrorCode = "ResetCard-ScardDisconnect Error"
                 Return ""
@@ -319,7 +316,7 @@ recover:
         End If
         ' The 255 characters must hold every reader name plus separators; a longer list makes
         ' SCardListReaders fail.
-        Dim pcsc_data_length As Long = 255
+        Dim pcsc_data_length As Long = DEFAULT_BUFFER_SIZE
         Dim pcsc_data_list As String = Space(pcsc_data_length)
         ErrorCode = SCardListReaders(context_handle,
                                          vbNullString, pcsc_data_list, pcsc_data_length)
@@ -349,19 +346,18 @@ recover:
     End Function
     ''' <summary>
     ''' Releases any previous card and context first, so repeated calls do not leave handles open.
-    ''' Scope 2 is SCARD_SCOPE_SYSTEM.
     ''' </summary>
     Private Sub EstablishReader()
         On Error GoTo recover
         oErrorCode = ""
         ReleaseContext()
         SCARD_PCI_T0.dwProtocol = SCARD_PROTOCOL_T0
-        SCARD_PCI_T0.dbPciLength = Len(SCARD_PCI_T0)
+        SCARD_PCI_T0.cbPciLength = Len(SCARD_PCI_T0)
         SCARD_PCI_T1.dwProtocol = SCARD_PROTOCOL_T1
-        SCARD_PCI_T1.dbPciLength = Len(SCARD_PCI_T1)
+        SCARD_PCI_T1.cbPciLength = Len(SCARD_PCI_T1)
         SCARD_PCI_RAW.dwProtocol = SCARD_PROTOCOL_RAW
-        SCARD_PCI_RAW.dbPciLength = Len(SCARD_PCI_RAW)
-        ErrorCode = SCardEstablishContext(2,
+        SCARD_PCI_RAW.cbPciLength = Len(SCARD_PCI_RAW)
+        ErrorCode = SCardEstablishContext(SCARD_SCOPE_SYSTEM,
                         0, 0, context_handle)
         If ErrorCode = 0 Then
             Return
@@ -374,7 +370,6 @@ recover:
     End Sub
     Public Function Read_EF1001()
         On Error GoTo recover
-        oErrorCode = ""
         oErrorCode = ""
         ParseEF1001()
         If Len(oErrorCode) > 0 Then
@@ -390,7 +385,6 @@ recover:
     ''' </summary>
     Public Function Read_EF1001_EF1002()
         On Error GoTo recover
-        oErrorCode = ""
         oErrorCode = ""
         ParseEF1001()
         If Len(oErrorCode) > 0 Then
@@ -424,8 +418,8 @@ recover:
             oErrorCode = "GetCardStstus-ConnectCardS Error"
             Return GetCardStatus
         End If
-        PcchReaderLen = 255
-        pcbAtrLen = 255
+        PcchReaderLen = DEFAULT_BUFFER_SIZE
+        pcbAtrLen = DEFAULT_BUFFER_SIZE
         connect_status_result = SCardStatus(card_handle,
                             szReaderName, PcchReaderLen,
                             dwState, dwProtocol,
@@ -434,12 +428,12 @@ recover:
             oErrorCode = "GetCardStstus-ScardStatus Error"
         Else
             Select Case dwState
-                Case &H1
-                Case &H2
-                Case &H3
-                Case &H4
-                Case &H5
-                Case &H6
+                Case SCARD_ABSENT
+                Case SCARD_PRESENT
+                Case SCARD_SWALLOWED
+                Case SCARD_POWERED
+                Case SCARD_NEGOTIABLE
+                Case SCARD_SPECIFIC
             End Select
         End If
         Return (dwState)
@@ -452,8 +446,8 @@ recover:
         oErrorCode = ""
         If card_handle <> 0 Then
             ErrorCode = SCardCancel(context_handle)
-            ' Disposition 2 is SCARD_UNPOWER_CARD. The context stays open for the next connect.
-            ErrorCode = SCardDisconnect(card_handle, 2)
+            ' The context stays open for the next connect.
+            ErrorCode = SCardDisconnect(card_handle, SCARD_UNPOWER_CARD)
         End If
         CardConnectFlag = ""
         Return ""
@@ -466,7 +460,7 @@ recover:
         oErrorCode = ""
         If card_handle <> 0 Then
             ErrorCode = SCardCancel(context_handle)
-            ErrorCode = SCardDisconnect(card_handle, 2)
+            ErrorCode = SCardDisconnect(card_handle, SCARD_UNPOWER_CARD)
             If ErrorCode <> SCARD_S_SUCCESS Then
                 oErrorCode = "ReleaseContext-ScardDisconnect Error"
             End If
@@ -530,10 +524,10 @@ recover:
         Dim pioSendPci As SCARD_IO_REQUEST
         ' The send header names the protocol that the connection uses.
         pioSendPci.dwProtocol = currently_active_protocol
-        pioSendPci.dbPciLength = Len(pioSendPci)
+        pioSendPci.cbPciLength = Len(pioSendPci)
         Dim pioRecvPci As SCARD_IO_REQUEST
         pioRecvPci.dwProtocol = pioSendPci.dwProtocol
-        pioRecvPci.dbPciLength = Len(pioRecvPci)
+        pioRecvPci.cbPciLength = Len(pioRecvPci)
         Dim rcvRecord() As Byte
         Dim sendApdu() As Byte
         sendApdu = HexByte.HexToBytes(apdu)

@@ -9,7 +9,7 @@ Module modICCWinCard
 
     Public Const DEFAULT_BUFFER_SIZE = 255
     ''' <summary>
-    ''' These structures start zero-filled. Nothing in this module sets dwProtocol or dbPciLength.
+    ''' These structures start zero-filled. Nothing in this module sets dwProtocol or cbPciLength.
     ''' </summary>
     Public SCARD_PCI_T1 As SCARD_IO_REQUEST
     Public SCARD_PCI_T0 As SCARD_IO_REQUEST
@@ -1048,12 +1048,12 @@ Module modICCWinCard
     End Structure
 
     ''' <summary>
-    ''' dbPciLength is the structure's size in bytes, 8 for these two Integers. dwProtocol takes
+    ''' cbPciLength is the structure's size in bytes, 8 for these two Integers. dwProtocol takes
     ''' SCARD_PROTOCOL_T0 or SCARD_PROTOCOL_T1.
     ''' </summary>
     Public Structure SCARD_IO_REQUEST
         Dim dwProtocol As Integer
-        Dim dbPciLength As Integer
+        Dim cbPciLength As Integer
     End Structure
     ''' <summary>
     ''' These fields are the ISO 7816 header bytes CLA, INS, P1, P2 and P3, in that order.
