@@ -173,7 +173,6 @@ Public Class frmMain
                 Throw New Exception("prefixes")
             End If
             For Each s As String In prefixes
-                s.ToString()
                 listener1.Prefixes.Add(s)
             Next
             listener1.Start()
@@ -191,7 +190,6 @@ Public Class frmMain
             Dim context As HttpListenerContext
             context = myListener.EndGetContext(result)
             Dim request As HttpListenerRequest = context.Request
-            request.Url.ToString()
             Dim reqstream As Stream = request.InputStream
             Dim encoding As System.Text.Encoding = request.ContentEncoding
             Dim reader As New StreamReader(reqstream, encoding)
@@ -255,7 +253,6 @@ Public Class frmMain
                 Throw New Exception("prefixes")
             End If
             For Each s As String In prefixes
-                s.ToString()
                 listener2.Prefixes.Add(s)
             Next
             listener2.Start()
@@ -275,7 +272,6 @@ Public Class frmMain
             Dim context As HttpListenerContext
             context = myListener.EndGetContext(result)
             Dim request As HttpListenerRequest = context.Request
-            request.Url.ToString()
             Dim reqstream As Stream = request.InputStream
             Dim encoding As System.Text.Encoding = request.ContentEncoding
             Dim reader As New StreamReader(reqstream, encoding)
