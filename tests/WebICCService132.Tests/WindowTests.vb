@@ -12,11 +12,15 @@ Public Class WindowTests
     Private ReadOnly mUI As Thread
 
     Public Sub New()
+        ' The form is ready once its thread first waits for messages: Load still runs before
+        ' Mono recreates and places the window, and a call from here then would race with it.
         Dim loaded As New ManualResetEvent(False)
+        Dim idle As EventHandler = Sub() loaded.Set()
         mUI = New Thread(Sub()
                              Dim form As New frmMain
-                             AddHandler form.Load, Sub() loaded.Set()
+                             AddHandler Application.Idle, idle
                              Application.Run(form)
+                             RemoveHandler Application.Idle, idle
                          End Sub)
         mUI.SetApartmentState(ApartmentState.STA)
         mUI.Start()
