@@ -12,8 +12,8 @@ Public Class WindowTests
     Private ReadOnly mUI As Thread
 
     Public Sub New()
-        ' The form is ready once its thread first waits for messages: Load still runs before
-        ' Mono recreates and places the window, and a call from here then would race with it.
+        ' The form is ready once its thread first waits for messages: Mono still places the
+        ' window after Load, and a call from here then could run on this thread beside it.
         Dim loaded As New ManualResetEvent(False)
         Dim idle As EventHandler = Sub() loaded.Set()
         mUI = New Thread(Sub()
